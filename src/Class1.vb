@@ -1,0 +1,5 @@
+Public Class Class1
+
+    Public Shared sqlconn As New SqlClient.SqlConnection
+
+End Class

@@ -1,0 +1,3 @@
+Public Class Formmenu
+
+End Class

@@ -1,0 +1,5 @@
+Public Module Module1
+
+    Public fusername As String
+
+End Module
