@@ -2,7 +2,7 @@
 # Installs what the build and the tests need from Debian's packages, builds, and runs the tests under Mono and Xvfb.
 set -eu
 cd "$(dirname "$0")"
-command -v mono xvfb-run sqlite3 >/dev/null && [ -e /usr/lib/mono/4.5/Mono.Data.Sqlite.dll ] && dpkg -s gss-ntlmssp libgdiplus >/dev/null 2>&1 ||
+dpkg -s mono-complete xvfb libgdiplus gss-ntlmssp sqlite3 >/dev/null 2>&1 ||
   { apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q mono-complete xvfb libgdiplus gss-ntlmssp sqlite3; }
 dotnet build stubs/SqlServerStub -v q
 dotnet build tests -v q
