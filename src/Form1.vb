@@ -45,7 +45,7 @@ Public Class Form1
             Else
                 Dim cmd As New SqlCommand("select count(ID_Emp) from Employee where Username=@Username and password=@Password", sqlconn)
                 cmd.Parameters.AddWithValue("@Username", bottUser.Text)
-                cmd.Parameters.AddWithValue("@Password", Val(bottpass.Text))
+                cmd.Parameters.AddWithValue("@Password", Double.Parse(bottpass.Text, Globalization.NumberStyles.None))
                 If sqlconn.State = ConnectionState.Closed Then sqlconn.Open()
 
                 If cmd.ExecuteScalar <= 0 Then

@@ -97,6 +97,8 @@ Public Class Form1Tests
         Dim box = SignIn("ali", "99")
         Assert.AreEqual("دخول", box(0))
         Assert.IsNull(fusername)
+        Assert.IsNotNull(SignIn("ali", "1234abc"))
+        Assert.IsNull(fusername)
     End Sub
 
     <Test> Public Sub MissingTableShowsServerMessage()
