@@ -9,7 +9,7 @@ Public Class Form1
         Class1.sqlconn.ConnectionString = ("Data Source=.;Initial Catalog=LANVAVIA_Rcc;Integrated Security=True;MultipleActiveResultSets=True")
     End Sub
 
-    Private Sub TextBox4_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles bottpass.TextChanged
+    Private Sub bottpass_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles bottpass.TextChanged
         On Error Resume Next
         OK.Enabled = bottpass.TextLength > 0
     End Sub
