@@ -6,7 +6,7 @@ Public Class Form1
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        Class1.sqlconn.ConnectionString = ("Data Source=.;Initial Catalog=LANVAVIA_Rcc;Integrated Security=True;MultipleActiveResultSets=True")
+        Class1.sqlconn.ConnectionString = "Data Source=.;Initial Catalog=LANVAVIA_Rcc;Integrated Security=True;MultipleActiveResultSets=True"
     End Sub
 
     Private Sub bottpass_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles bottpass.TextChanged
